@@ -17,7 +17,7 @@ Module MainModule1
     Declare Auto Function ShowWindow Lib "user32.dll" (ByVal hwnd As Long, ByVal nCmdShow As Long) As Long
     Declare Function IsWindowVisible Lib "user32.dll" (ByVal hwnd As Integer) As Boolean
     Declare Function PostMessage Lib "user32.dll" Alias "PostMessageA" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-    Declare Function FindWindow Lib "user32.dll" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As Integer
+    Declare Function FindWindow Lib "user32.dll" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As Integer
     Public Const WM_USER As Integer = &H400
 
     Private Declare Unicode Function WinVerifyTrust Lib "wintrust.dll" (ByVal hwnd As IntPtr, ByRef pgActionID As Guid, ByVal pWVTData As IntPtr) As Integer
