@@ -227,10 +227,14 @@ Module MainModule1
             ' The quit switch must match -q, -Q, /q or /Q exactly.
             If My.Application.CommandLineArgs.Item(i).CompareTo("-q") = 0 Or My.Application.CommandLineArgs.Item(i).CompareTo("-Q") = 0 Or My.Application.CommandLineArgs.Item(i).CompareTo("/q") = 0 Or My.Application.CommandLineArgs.Item(i).CompareTo("/Q") = 0 Then
                 Dim j As Integer
-                ' Copies are killed in all sessions, not only the current one.
+                ' Copies are killed in all sessions, not only the current one; a copy that this
+                ' user may not end (another user's, without admin rights) is left running.
                 For j = 0 To RunningProcess.Length - 1
                     If RunningProcess(j).Id <> currentProcess.Id Then
-                        RunningProcess(j).Kill()
+                        Try
+                            RunningProcess(j).Kill()
+                        Catch ex As System.ComponentModel.Win32Exception
+                        End Try
                     End If
                 Next
                 flgExit = True

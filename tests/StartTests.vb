@@ -12,16 +12,20 @@ Public Class StartTests
     Private ReadOnly exePath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LorraDex.exe")
     Private ReadOnly copyPath As String = Path.Combine(Path.GetTempPath(), "LorraDex")
 
-    Private Function RunLorraDex(arguments As String) As Process
-        Dim program = Process.Start(New ProcessStartInfo("mono", """" & exePath & """ " & arguments) With {.UseShellExecute = False})
+    ' setpriv's options can take from the run the right to end other users' processes (CAP_KILL).
+    Private Function RunLorraDex(arguments As String, Optional setprivOptions As String = "") As Process
+        Dim program = Process.Start(New ProcessStartInfo("setpriv", setprivOptions & " mono """ & exePath & """ " & arguments) With {.UseShellExecute = False})
         Assert.True(program.WaitForExit(30000), "LorraDex did not exit by itself")
         Return program
     End Function
 
     ' A native process named LorraDex stands for a copy that is already running.
-    Private Function StartRunningCopy() As Process
+    Public Sub New()
         File.Copy("/bin/sleep", copyPath, True)
-        Return Process.Start(New ProcessStartInfo(copyPath, "60") With {.UseShellExecute = False})
+    End Sub
+
+    Private Function StartRunningCopy(Optional setprivOptions As String = "") As Process
+        Return Process.Start(New ProcessStartInfo("setpriv", setprivOptions & " " & copyPath & " 60") With {.UseShellExecute = False})
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -54,13 +58,18 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub QuitEndsTheRunningCopy()
+    Public Sub QuitEndsTheRunningCopiesItMayEnd()
         Dim running = StartRunningCopy()
+        Dim othersCopy = StartRunningCopy("--reuid=nobody --regid=nogroup --clear-groups")
         Try
-            Assert.Equal(0, RunLorraDex("-q").ExitCode)
+            ' Run like a user without admin rights, who may not end another user's copy.
+            Assert.Equal(0, RunLorraDex("-q", "--bounding-set -kill --inh-caps -kill").ExitCode)
             Assert.True(running.WaitForExit(5000))
+            Assert.False(othersCopy.HasExited)
         Finally
-            If Not running.HasExited Then running.Kill()
+            For Each copy In {running, othersCopy}
+                If Not copy.HasExited Then copy.Kill()
+            Next
         End Try
     End Sub
 End Class
