@@ -21,7 +21,7 @@ Public Class TypeCWarning
     End Property
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
         ' Count climbs from 0 to 21, so the form closes on the 22nd tick.
-        If Count < 20 + 1 Then
+        If Count < 21 Then
             Count += 1
         Else
             Count = 0
