@@ -45,7 +45,7 @@ Public Class HotkeyOSD
         Else
             Count += 1
             ' Eleven steps of 0.09 remove 0.99 opacity before Count = 11 closes the form.
-            Opacity = (Opacity - 0.09)
+            Opacity = Opacity - 0.09
         End If
 
         If hWndOsIcon = 0 Then
